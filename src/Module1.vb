@@ -41,7 +41,7 @@ Module Module1
         If My.Application.CommandLineArgs.Count = 1 Then
             If My.Application.CommandLineArgs.Item(0) <> "" Then
 
-                If My.Application.CommandLineArgs.Item(0).Substring(0, 3) = "OSK" Then
+                If Left(My.Application.CommandLineArgs.Item(0), 3) = "OSK" Then
 
                     Dim osKeyboard As New Process
                     Dim processInfoKeyboard As New ProcessStartInfo
@@ -61,11 +61,11 @@ Module Module1
                     End Try
 
                 Else
-                    If My.Application.CommandLineArgs.Item(0).Substring(0, 3) = "RUN" Then
+                    If Left(My.Application.CommandLineArgs.Item(0), 3) = "RUN" Then
                         Try
                             System.Diagnostics.Process.Start(My.Application.CommandLineArgs.Item(0).Substring(3))
                         Catch
-
+                            Console.Write("Error")
                         End Try
                     Else
 

@@ -95,7 +95,7 @@ Public Class ScreenPictTests
     <Theory>
     <InlineData("missing/shot.jpg", "Error")>
     <InlineData("", "")>
-    <InlineData("RUN/no/such/program", "")>
+    <InlineData("RUN/no/such/program", "Error")>
     Public Sub WritesNothingOnAMissingFolderAnEmptyArgumentOrAMissingProgram(argument As String, printed As String)
         File.Delete(ScreenCap)
         Assert.Equal(printed, ScreenPict(argument))
