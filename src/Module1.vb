@@ -20,9 +20,9 @@ Module Module1
     Declare Function GetDeviceCaps Lib "gdi32" (ByVal hdc As Integer, _
             ByVal nIndex As Integer) As Integer
 
-    Declare Function BitBlt Lib "GDI32" (ByVal srchDC As Integer, ByVal srcX As Integer, _
-            ByVal srcY As Integer, ByVal srcW As Integer, ByVal srcH As Integer, _
-            ByVal desthDC As Integer, ByVal destX As Integer, ByVal destY As Integer, _
+    Declare Function BitBlt Lib "GDI32" (ByVal hDestDC As Integer, ByVal x As Integer, _
+            ByVal y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, _
+            ByVal hSrcDC As Integer, ByVal xSrc As Integer, ByVal ySrc As Integer, _
             ByVal op As Integer) As Integer
 
 
