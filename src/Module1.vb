@@ -76,7 +76,7 @@ Module Module1
                         hBMP = CreateCompatibleBitmap(hSDC, My.Computer.Screen.Bounds.Width, My.Computer.Screen.Bounds.Height)
                         hBMPOld = SelectObject(hMDC, hBMP)
 
-                        BitBlt(hMDC, 0, 0, My.Computer.Screen.Bounds.Width, My.Computer.Screen.Bounds.Height, hSDC, 0, 0, &HCC0020)
+                        BitBlt(hMDC, 0, 0, My.Computer.Screen.Bounds.Width, My.Computer.Screen.Bounds.Height, hSDC, 0, 0, CopyPixelOperation.SourceCopy)
                         hBMP = SelectObject(hMDC, hBMPOld)
                         Dim pointer As New System.IntPtr(hBMP)
 
@@ -104,7 +104,7 @@ Module Module1
             hBMP = CreateCompatibleBitmap(hSDC, My.Computer.Screen.Bounds.Width, My.Computer.Screen.Bounds.Height)
             hBMPOld = SelectObject(hMDC, hBMP)
 
-            BitBlt(hMDC, 0, 0, My.Computer.Screen.Bounds.Width, My.Computer.Screen.Bounds.Height, hSDC, 0, 0, &HCC0020)
+            BitBlt(hMDC, 0, 0, My.Computer.Screen.Bounds.Width, My.Computer.Screen.Bounds.Height, hSDC, 0, 0, CopyPixelOperation.SourceCopy)
             hBMP = SelectObject(hMDC, hBMPOld)
             Dim pointer As New System.IntPtr(hBMP)
 
