@@ -82,8 +82,8 @@ Module Module1
 
                         oBackground = System.Drawing.Bitmap.FromHbitmap(pointer)
                         Try
-                            oBackground.Save(My.Application.CommandLineArgs.Item(0).ToString(), System.Drawing.Imaging.ImageFormat.Jpeg)
-                            Console.Write("ImageReady " + My.Application.CommandLineArgs.Item(0).ToString())
+                            oBackground.Save(My.Application.CommandLineArgs.Item(0), System.Drawing.Imaging.ImageFormat.Jpeg)
+                            Console.Write("ImageReady " + My.Application.CommandLineArgs.Item(0))
 
                         Catch
                             Console.Write("Error")
