@@ -69,10 +69,8 @@ Module Module1
                         End Try
                     Else
 
-                        Dim st As String
                         hSDC = CreateDC("DISPLAY", "", "", "")
                         hMDC = CreateCompatibleDC(hSDC)
-                        st = System.Windows.Forms.Application.StartupPath
                         hBMP = CreateCompatibleBitmap(hSDC, My.Computer.Screen.Bounds.Width, My.Computer.Screen.Bounds.Height)
                         hBMPOld = SelectObject(hMDC, hBMP)
 
