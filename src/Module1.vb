@@ -76,9 +76,8 @@ Module Module1
 
                         BitBlt(hMDC, 0, 0, My.Computer.Screen.Bounds.Width, My.Computer.Screen.Bounds.Height, hSDC, 0, 0, CopyPixelOperation.SourceCopy)
                         hBMP = SelectObject(hMDC, hBMPOld)
-                        Dim pointer As New System.IntPtr(hBMP)
 
-                        oBackground = System.Drawing.Bitmap.FromHbitmap(pointer)
+                        oBackground = System.Drawing.Bitmap.FromHbitmap(New System.IntPtr(hBMP))
                         Try
                             oBackground.Save(My.Application.CommandLineArgs.Item(0), System.Drawing.Imaging.ImageFormat.Jpeg)
                             Console.Write("ImageReady " + My.Application.CommandLineArgs.Item(0))
@@ -104,9 +103,8 @@ Module Module1
 
             BitBlt(hMDC, 0, 0, My.Computer.Screen.Bounds.Width, My.Computer.Screen.Bounds.Height, hSDC, 0, 0, CopyPixelOperation.SourceCopy)
             hBMP = SelectObject(hMDC, hBMPOld)
-            Dim pointer As New System.IntPtr(hBMP)
 
-            oBackground = System.Drawing.Bitmap.FromHbitmap(pointer)
+            oBackground = System.Drawing.Bitmap.FromHbitmap(New System.IntPtr(hBMP))
             Try
                 oBackground.Save(st & "\Screen.cap", System.Drawing.Imaging.ImageFormat.Jpeg)
                 Console.Write("ImageReady")
