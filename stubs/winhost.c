@@ -14,7 +14,7 @@ int GdiplusStartup(uintptr_t *token, const GdiplusStartupInput *input, void *out
 int GdipCreateBitmapFromScan0(int width, int height, int stride, int format, void *scan0, void **bitmap);
 
 typedef struct { Display *display; int selected; } DC;
-typedef struct { int width, height; uint32_t *pixels; } Pixels; /* stands just before the GpBitmap copy */
+typedef struct { int width; uint32_t *pixels; } Pixels; /* stands just before the GpBitmap copy */
 
 static char *next, *end;
 
@@ -57,7 +57,7 @@ int CreateCompatibleBitmap(int hdc, int width, int height)
     size_t size = malloc_usable_size(bitmap);
     Pixels *header = low_alloc(sizeof(Pixels) + size);
     if (!header) return 0;
-    *header = (Pixels){ width, height, pixels };
+    *header = (Pixels){ width, pixels };
     memcpy(header + 1, bitmap, size);
     return (int)(intptr_t)(header + 1);
 }
